@@ -25,10 +25,10 @@ Class Script2exe
 
         if args.Length = 0 then
         else
-            ' Each argument is appended unquoted after one space; with no arguments awk gets no
-            ' input file name.
+            ' Each argument is appended in double quotes after one space, so a path with spaces
+            ' stays one file name; with no arguments awk gets no input file name.
             For Each i In args
-                ParameterExtra=ParameterExtra & " " & i
+                ParameterExtra=ParameterExtra & " """ & i & """"
             Next
         End if
         ' Printed to stderr on every run, keeping stdout for the HTML.
@@ -164,6 +164,7 @@ Class Script2exe
             ' WaitForExit before Close would wait forever.
             proc.StandardInput.Close()
             proc.WaitForExit()
+            Environment.ExitCode = proc.ExitCode
 
         Finally
             If proc IsNot Nothing Then

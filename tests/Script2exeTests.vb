@@ -1,9 +1,11 @@
-' Runs the built App.dll as its users do, with stubs/ on PATH, on input files written here.
+' Runs the built App.dll as its users do, with stubs/ on PATH, on input files written here in a
+' folder whose name holds a space, so each run also checks that such a path reaches awk whole.
+' An input of Nothing names a file that is not written.
 Public Class Script2exeTests
     Private Const Notice As String = "mawk.exe {1.3.3 Adaptation for MBCS"
 
     Private Shared Function Run(ParamArray inputs() As String) As String()
-        Dim dir As String = Directory.CreateTempSubdirectory("script2exe").FullName
+        Dim dir As String = Directory.CreateTempSubdirectory("script2exe in").FullName
         Dim root As String = AppContext.BaseDirectory
         Do Until Directory.Exists(Path.Combine(root, "stubs"))
             root = Path.GetDirectoryName(root.TrimEnd("/"c))
@@ -12,7 +14,7 @@ Public Class Script2exeTests
         info.ArgumentList.Add(Path.Combine(AppContext.BaseDirectory, "App.dll"))
         For i As Integer = 0 To inputs.Length - 1
             Dim name As String = Path.Combine(dir, "in" & i & ".htm")
-            File.WriteAllText(name, inputs(i))
+            If inputs(i) IsNot Nothing Then File.WriteAllText(name, inputs(i))
             info.ArgumentList.Add(name)
         Next
         info.Environment("PATH") = Path.Combine(root, "stubs") & ":" & Environment.GetEnvironmentVariable("PATH")
@@ -23,7 +25,7 @@ Public Class Script2exeTests
             Dim stderr As Task(Of String) = proc.StandardError.ReadToEndAsync()
             Dim stdout As String = proc.StandardOutput.ReadToEnd()
             proc.WaitForExit()
-            Return {stdout, stderr.Result}
+            Return {stdout, stderr.Result, CStr(proc.ExitCode)}
         End Using
     End Function
 
@@ -84,5 +86,13 @@ Public Class Script2exeTests
         Dim result() As String = Run()
         Assert.Equal("", result(0))
         Assert.Contains(Notice, result(1))
+    End Sub
+
+    <Fact>
+    Public Sub MissingInputFileEndsWithAwksErrorAndExitCode()
+        Dim result() As String = Run("<p>本文</p>" & vbLf, Nothing)
+        Assert.Equal("<p>本文</p>" & vbLf, result(0))
+        Assert.Contains("in1.htm", result(1))
+        Assert.NotEqual("0", result(2))
     End Sub
 End Class
