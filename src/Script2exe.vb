@@ -168,7 +168,7 @@ Class Script2exe
 
         Finally
             If proc IsNot Nothing Then
-                CType(proc, IDisposable).Dispose()
+                proc.Dispose()
             End If
         End Try
     End Sub
