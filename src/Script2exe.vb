@@ -1,5 +1,4 @@
 Option Explicit On
-Imports System.Text.RegularExpressions
 
 Imports System.Diagnostics
 
