@@ -18,7 +18,7 @@ Class Script2exe
 
         Dim usage As String = " {1.3.3 Adaptation for MBCS (P. yedoensis R28) by SATO Kenji} "
 
-        Dim i As string
+        Dim fileName As string
 
         Dim proc As Process
 
@@ -26,8 +26,8 @@ Class Script2exe
         else
             ' Each argument is appended in double quotes after one space, so a path with spaces
             ' stays one file name; with no arguments awk gets no input file name.
-            For Each i In args
-                ParameterExtra=ParameterExtra & " """ & i & """"
+            For Each fileName In args
+                ParameterExtra=ParameterExtra & " """ & fileName & """"
             Next
         End if
         ' Printed to stderr on every run, keeping stdout for the HTML.
