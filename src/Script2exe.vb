@@ -16,7 +16,7 @@ Class Script2exe
 
         Dim processInfo As ProcessStartInfo
 
-        Dim usage As String = " {1.3.3 Adaptation for MBCS (P. yedoensis R28) by SATO Kenji} "
+        Dim expectedVersion As String = " {1.3.3 Adaptation for MBCS (P. yedoensis R28) by SATO Kenji} "
 
         Dim fileName As string
 
@@ -31,7 +31,7 @@ Class Script2exe
             Next
         End if
         ' Printed to stderr on every run, keeping stdout for the HTML.
-        Console.Error.WriteLine(ProgramName & usage & " expected for this EXE.")
+        Console.Error.WriteLine(ProgramName & expectedVersion & " expected for this EXE.")
 
         processInfo = New ProcessStartInfo(ProgramName)
         processInfo.Arguments = ParameterExtra
