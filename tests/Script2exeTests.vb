@@ -30,7 +30,7 @@ Public Class Script2exeTests
     End Function
 
     Private Shared Function Lines(text As String) As String()
-        Return text.TrimEnd(ChrW(10)).Split(ChrW(10))
+        Return text.TrimEnd(vbLf).Split(vbLf)
     End Function
 
     <Fact>
